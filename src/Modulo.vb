@@ -1,5 +1,3 @@
-Imports System.IO
-
 Namespace Modulo
     Public Class Modulo
 

@@ -1,12 +1,5 @@
 ' Replacement for the FirmaSAT library (FirmaSAT.Sat, FirmaSAT.General), which no registry serves:
 ' only the members that XmlSellar calls, written from those calls. Keys and signatures through BouncyCastle.
-Imports System.IO
-Imports System.Text
-Imports System.Xml
-Imports Org.BouncyCastle.Crypto
-Imports Org.BouncyCastle.Crypto.Parameters
-Imports Org.BouncyCastle.Security
-Imports Org.BouncyCastle.X509
 
 Namespace FirmaSAT
     Public NotInheritable Class General

@@ -1,7 +1,5 @@
 ' Replacement for the log service (Log.Service.Manager.LogManager, Log.Service.Contract.Constants.LogMessageType),
 ' which no registry serves: appends each message to LogService.txt in the program's folder.
-Imports System.IO
-Imports System.Windows.Forms
 
 Namespace Log.Service.Contract.Constants
     Public Enum LogMessageType

@@ -1,8 +1,5 @@
 ' Replacement for the SelloCFDI library (SelloCFDI.SelloCFDI), which no registry serves:
 ' only the members that XmlSellar calls, written from those calls.
-Imports System.IO
-Imports System.Xml
-Imports System.Xml.Xsl
 
 Namespace SelloCFDI
     Public Class SelloCFDI
