@@ -64,11 +64,7 @@ Namespace FirmaSAT
         Public Shared Function MakeDigestFromXml(ByVal xmlFile As String) As String
             Dim documento As XmlDocument = LeerXml(xmlFile)
             If documento Is Nothing Then Return ""
-            Dim digest As IDigest = DigestUtilities.GetDigest(Algoritmo(documento))
-            Dim datos As Byte() = Encoding.UTF8.GetBytes(CadenaOriginal(documento))
-            digest.BlockUpdate(datos, 0, datos.Length)
-            Dim resultado(digest.GetDigestSize() - 1) As Byte
-            digest.DoFinal(resultado, 0)
+            Dim resultado As Byte() = DigestUtilities.CalculateDigest(Algoritmo(documento), Encoding.UTF8.GetBytes(CadenaOriginal(documento)))
             Return BitConverter.ToString(resultado).Replace("-", "").ToLowerInvariant()
         End Function
 
