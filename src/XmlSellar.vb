@@ -239,7 +239,7 @@ Namespace MelnoNo
                 errCodeOrAppErrEx = FirmaSAT.Sat.SignXml(DirectorioOut, RutaArchivoXML, mRutaKey, mPwdKey, mRutaCer)
                 If errCodeOrAppErrEx <> 0 Then
                     Otrolog = Application.StartupPath & "\AlObtenerelselloconXMl.txt"
-                    Modulo.ConstruirArchivoTexto(Otrolog, CType(errCodeOrAppErrEx, String), "")
+                    Modulo.ConstruirArchivoTexto(Otrolog, errCodeOrAppErrEx, "")
                     mDescripcionError = "Error al Obtener el Sello con el XML. " & FirmaSAT.General.ErrorLookup(errCodeOrAppErrEx)
 
                     _log.Write(mDescripcionError, LogMessageType.Error)
