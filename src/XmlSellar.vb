@@ -117,7 +117,7 @@ Namespace MelnoNo
 
             Dim errCodeOrAppErrEx As Integer
             Dim errCodeOrAppErrKeyCert As Integer
-            Dim TextOriginal, pFileRetencionXSL As String
+            Dim TextOriginal, RutaArchivoXSLT As String
             Dim CadenaOriginal, DigestValue, Archivo_XSLT, siSello, ArchivoAuxXml As String
             Dim Archivo_Xml As String = ""
             mDescripcionError = ""
@@ -138,7 +138,7 @@ Namespace MelnoNo
             errCodeOrAppErrKeyCert = FirmaSAT.Sat.CheckKeyAndCert(mRutaKey, mPwdKey, mRutaCer)
 
             If errCodeOrAppErrKeyCert = 0 Then
-                Dim pCerAsString, pCertNumber, pnumcert, uniq, pCertNum As String
+                Dim pCerAsString, pCertNumber, pnumcert, uniq, pCertificado As String
                 Dim pinicio As Integer
                 Dim pFin As Integer
                 Dim pversionsat As Integer
@@ -170,24 +170,24 @@ Namespace MelnoNo
                 _log.Write("Versión FirmaSat.dll: " & pversionsat.ToString(), LogMessageType.Error)
 
                 'LINEAMIENTOS RETENCIONES
-                Dim pretencion As String = ""
+                Dim pSello As String = ""
                 pinicio = InStr(Archivo_Xml, "retenciones:Retenciones")
                 pFin = InStr(Archivo_Xml, "cfdv33.xsd")
                 If pinicio > 0 Then
-                    pFileRetencionXSL = Application.StartupPath & "\XSLT\retenciones.xslt"
-                    pretencion = "//@Sello"
-                    pCertNum = " //@Cert"
+                    RutaArchivoXSLT = Application.StartupPath & "\XSLT\retenciones.xslt"
+                    pSello = "//@Sello"
+                    pCertificado = " //@Cert"
                     pnumcert = "//@NumCert"
                 Else
                     If pFin > 0 Then
-                        pFileRetencionXSL = Application.StartupPath & "\XSLT\cadenaoriginal_3_3.xslt"
-                        pretencion = "//@Sello"
-                        pCertNum = "//@Certificado"
+                        RutaArchivoXSLT = Application.StartupPath & "\XSLT\cadenaoriginal_3_3.xslt"
+                        pSello = "//@Sello"
+                        pCertificado = "//@Certificado"
                         pnumcert = "//@NoCertificado"
                     Else
-                        pFileRetencionXSL = Application.StartupPath & "\XSLT\cadenaoriginal_3_2.xslt"
-                        pretencion = "//@sello"
-                        pCertNum = "//@certificado"
+                        RutaArchivoXSLT = Application.StartupPath & "\XSLT\cadenaoriginal_3_2.xslt"
+                        pSello = "//@sello"
+                        pCertificado = "//@certificado"
                         pnumcert = "//@noCertificado"
                     End If
                 End If
@@ -202,7 +202,7 @@ Namespace MelnoNo
                     d.SetValue(pCertNumber)
                 Next
 
-                For Each d As System.Xml.XPath.XPathNavigator In Nav.Select(pCertNum, NsMng)
+                For Each d As System.Xml.XPath.XPathNavigator In Nav.Select(pCertificado, NsMng)
                     d.SetValue(pCerAsString)
                 Next
                 Archivo_Xml = Nav.OuterXml
@@ -306,26 +306,26 @@ Namespace MelnoNo
                 DescargaFisicaOut = Path.GetDirectoryName(RutaArchivoXML) & "\" & Path.GetFileNameWithoutExtension(RutaArchivoXML) & ".xml"
             End If
             'LINEAMIENTOS RETENCIONES
-            Dim pretencion As String = ""
-            Dim pCertNum As String
+            Dim pSello As String = ""
+            Dim pCertificado As String
             Dim pnumcert As String
             posicionXSL = InStr(Archivo_Xml, "retenciones:Retenciones")
             posicionXSLFin = InStr(Archivo_Xml, "cfdv33.xsd")
             If posicionXSL > 0 Then
                 RutaArchivoXSLT = Application.StartupPath & "\XSLT\retenciones.xslt"
-                pretencion = "//@Sello"
-                pCertNum = " //@Cert"
+                pSello = "//@Sello"
+                pCertificado = " //@Cert"
                 pnumcert = " //@NumCert"
             Else
                 If posicionXSLFin > 0 Then
                     RutaArchivoXSLT = Application.StartupPath & "\XSLT\cadenaoriginal_3_3.xslt"
-                    pretencion = "//@Sello"
-                    pCertNum = "//@Certificado"
+                    pSello = "//@Sello"
+                    pCertificado = "//@Certificado"
                     pnumcert = "//@NoCertificado"
                 Else
                     RutaArchivoXSLT = Application.StartupPath & "\XSLT\cadenaoriginal_3_2.xslt"
-                    pretencion = "//@sello"
-                    pCertNum = "//@certificado"
+                    pSello = "//@sello"
+                    pCertificado = "//@certificado"
                     pnumcert = "//@noCertificado"
                 End If
             End If
@@ -455,11 +455,11 @@ Namespace MelnoNo
                 Dim NsMng2 As New XmlNamespaceManager(Nav2.NameTable)
                 NsMng2.AddNamespace("cfdi", "http://www.sat.gob.mx/cfd/3")
 
-                For Each d As System.Xml.XPath.XPathNavigator In Nav2.Select(pretencion, NsMng2)
+                For Each d As System.Xml.XPath.XPathNavigator In Nav2.Select(pSello, NsMng2)
                     d.SetValue(siSello)
                 Next
 
-                For Each d As System.Xml.XPath.XPathNavigator In Nav2.Select(pCertNum, NsMng2)
+                For Each d As System.Xml.XPath.XPathNavigator In Nav2.Select(pCertificado, NsMng2)
                     d.SetValue(certificadoB64)
                 Next
 
