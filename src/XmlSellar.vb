@@ -123,24 +123,24 @@ Namespace MelnoNo
             mDescripcionError = ""
             Dim Otrolog, RutaArchivoXML, rutaCertificado As String
             Dim Fecha As String = String.Format("{0:G}", Date.Now())
-            Dim DirectorioOut As String
+            Dim RutaArchivoXMLOut As String
             Otrolog = Application.StartupPath & "\Log_inicioSellarFirmaSAT.txt"
             Modulo.ConstruirArchivoTexto(Otrolog, Fecha, "")
             RutaArchivoXML = mRutaArchivo
             Archivo_Xml = File.ReadAllText(RutaArchivoXML)
             'PL-113191
             If mCFDSDK = True Then
-                DirectorioOut = mRutaArchivoOut
+                RutaArchivoXMLOut = mRutaArchivoOut
             Else
-                DirectorioOut = Path.GetDirectoryName(RutaArchivoXML) & "\" & Path.GetFileNameWithoutExtension(RutaArchivoXML) & ".xml"
+                RutaArchivoXMLOut = Path.GetDirectoryName(RutaArchivoXML) & "\" & Path.GetFileNameWithoutExtension(RutaArchivoXML) & ".xml"
             End If
 
             errCodeOrAppErrKeyCert = FirmaSAT.Sat.CheckKeyAndCert(mRutaKey, mPwdKey, mRutaCer)
 
             If errCodeOrAppErrKeyCert = 0 Then
                 Dim pCerAsString, pCertNumber, pnumcert, uniq, pCertificado As String
-                Dim pinicio As Integer
-                Dim pFin As Integer
+                Dim posicionRetenciones As Integer
+                Dim posicionCfdv33 As Integer
                 Dim pversionsat As Integer
                 Dim text As String
 
@@ -171,15 +171,15 @@ Namespace MelnoNo
 
                 'LINEAMIENTOS RETENCIONES
                 Dim pSello As String = ""
-                pinicio = InStr(Archivo_Xml, "retenciones:Retenciones")
-                pFin = InStr(Archivo_Xml, "cfdv33.xsd")
-                If pinicio > 0 Then
+                posicionRetenciones = InStr(Archivo_Xml, "retenciones:Retenciones")
+                posicionCfdv33 = InStr(Archivo_Xml, "cfdv33.xsd")
+                If posicionRetenciones > 0 Then
                     RutaArchivoXSLT = Application.StartupPath & "\XSLT\retenciones.xslt"
                     pSello = "//@Sello"
                     pCertificado = " //@Cert"
                     pnumcert = "//@NumCert"
                 Else
-                    If pFin > 0 Then
+                    If posicionCfdv33 > 0 Then
                         RutaArchivoXSLT = Application.StartupPath & "\XSLT\cadenaoriginal_3_3.xslt"
                         pSello = "//@Sello"
                         pCertificado = "//@Certificado"
@@ -236,7 +236,7 @@ Namespace MelnoNo
                     Exit Sub
                 End If
 
-                errCodeOrAppErrEx = FirmaSAT.Sat.SignXml(DirectorioOut, RutaArchivoXML, mRutaKey, mPwdKey, mRutaCer)
+                errCodeOrAppErrEx = FirmaSAT.Sat.SignXml(RutaArchivoXMLOut, RutaArchivoXML, mRutaKey, mPwdKey, mRutaCer)
                 If errCodeOrAppErrEx <> 0 Then
                     Otrolog = Application.StartupPath & "\AlObtenerelselloconXMl.txt"
                     Modulo.ConstruirArchivoTexto(Otrolog, errCodeOrAppErrEx, "")
@@ -246,8 +246,8 @@ Namespace MelnoNo
 
                     Exit Sub
                 Else
-                    If My.Computer.FileSystem.FileExists(DirectorioOut) Then
-                        Archivo_Xml = My.Computer.FileSystem.ReadAllText(DirectorioOut)
+                    If My.Computer.FileSystem.FileExists(RutaArchivoXMLOut) Then
+                        Archivo_Xml = My.Computer.FileSystem.ReadAllText(RutaArchivoXMLOut)
                     End If
 
                     If mGuardarlog = True Then
@@ -287,37 +287,37 @@ Namespace MelnoNo
             Dim DescargaFisica As String = Nothing
             Dim RutaArchivoXSLT As String = Nothing
             Dim RutaArchivoXML As String = ""
-            Dim DescargaFisicaOut As String = ""
+            Dim RutaArchivoXMLOut As String = ""
             Dim CadenaOriginal, siSello, ArchivoAuxXml, NoCertificado As String
             Dim Archivo_Xml As String = ""
             Dim Archivo_XML_Out As String = ""
             Dim SelloDigital As String = ""
             Dim otroLog2, certificadoB64 As String
             Dim SelloCFDI As New SelloCFDI.SelloCFDI
-            Dim posicionXSL, posicionXSLFin As Integer
+            Dim posicionRetenciones, posicionCfdv33 As Integer
             mDescripcionError = ""
 
             RutaArchivoXML = mRutaArchivo
 
             Archivo_Xml = File.ReadAllText(RutaArchivoXML)
             If mCFDSDK = True Then
-                DescargaFisicaOut = mRutaArchivoOut
+                RutaArchivoXMLOut = mRutaArchivoOut
             Else
-                DescargaFisicaOut = Path.GetDirectoryName(RutaArchivoXML) & "\" & Path.GetFileNameWithoutExtension(RutaArchivoXML) & ".xml"
+                RutaArchivoXMLOut = Path.GetDirectoryName(RutaArchivoXML) & "\" & Path.GetFileNameWithoutExtension(RutaArchivoXML) & ".xml"
             End If
             'LINEAMIENTOS RETENCIONES
             Dim pSello As String = ""
             Dim pCertificado As String
             Dim pnumcert As String
-            posicionXSL = InStr(Archivo_Xml, "retenciones:Retenciones")
-            posicionXSLFin = InStr(Archivo_Xml, "cfdv33.xsd")
-            If posicionXSL > 0 Then
+            posicionRetenciones = InStr(Archivo_Xml, "retenciones:Retenciones")
+            posicionCfdv33 = InStr(Archivo_Xml, "cfdv33.xsd")
+            If posicionRetenciones > 0 Then
                 RutaArchivoXSLT = Application.StartupPath & "\XSLT\retenciones.xslt"
                 pSello = "//@Sello"
                 pCertificado = " //@Cert"
                 pnumcert = " //@NumCert"
             Else
-                If posicionXSLFin > 0 Then
+                If posicionCfdv33 > 0 Then
                     RutaArchivoXSLT = Application.StartupPath & "\XSLT\cadenaoriginal_3_3.xslt"
                     pSello = "//@Sello"
                     pCertificado = "//@Certificado"
@@ -404,7 +404,7 @@ Namespace MelnoNo
                     Exit Sub
                 End If
                 siSello = ""
-                If posicionXSLFin > 0 Then
+                If posicionCfdv33 > 0 Then
 
                     siSello = SelloCFDI.SellaCadena256(mRutaKey, mPwdKey, Cadena)
 
@@ -471,10 +471,10 @@ Namespace MelnoNo
 
                 'System.Xml.XmlDocument.OuterXml regresa todo el texto de comillas dobles convertidas a comilla simple.
                 'Esto ocasiona que el proceso de Timbrado no se realice.
-                Dim ArchivoStream2 As New StreamWriter(DescargaFisicaOut, False, Encoding.UTF8, 8192)
+                Dim ArchivoStream2 As New StreamWriter(RutaArchivoXMLOut, False, Encoding.UTF8, 8192)
                 ArchivoStream2.WriteLine(Archivo_Xml)
                 ArchivoStream2.Close()
-                Dim lectura2 As New StreamReader(DescargaFisicaOut, Encoding.Default, True)
+                Dim lectura2 As New StreamReader(RutaArchivoXMLOut, Encoding.Default, True)
                 Archivo_Xml = lectura2.ReadToEnd()
                 lectura2.Close()
 
