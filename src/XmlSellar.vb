@@ -117,11 +117,11 @@ Namespace MelnoNo
 
             Dim errCodeOrAppErrEx As Integer
             Dim errCodeOrAppErrKeyCert As Integer
-            Dim TextOriginal, RutaArchivoXSLT As String
-            Dim CadenaOriginal, DigestValue, Archivo_XSLT, siSello, ArchivoAuxXml As String
+            Dim RutaArchivoXSLT As String
+            Dim CadenaOriginal, DigestValue As String
             Dim Archivo_Xml As String = ""
             mDescripcionError = ""
-            Dim Otrolog, RutaArchivoXML, rutaCertificado As String
+            Dim Otrolog, RutaArchivoXML As String
             Dim Fecha As String = String.Format("{0:G}", Date.Now())
             Dim RutaArchivoXMLOut As String
             Otrolog = Application.StartupPath & "\Log_inicioSellarFirmaSAT.txt"
@@ -138,11 +138,10 @@ Namespace MelnoNo
             errCodeOrAppErrKeyCert = FirmaSAT.Sat.CheckKeyAndCert(mRutaKey, mPwdKey, mRutaCer)
 
             If errCodeOrAppErrKeyCert = 0 Then
-                Dim pCerAsString, pCertNumber, pnumcert, uniq, pCertificado As String
+                Dim pCerAsString, pCertNumber, pnumcert, pCertificado As String
                 Dim posicionRetenciones As Integer
                 Dim posicionCfdv33 As Integer
                 Dim pversionsat As Integer
-                Dim text As String
 
                 'tomar el certificado asString
                 pCerAsString = FirmaSAT.Sat.GetCertAsString(mRutaCer)
@@ -288,7 +287,7 @@ Namespace MelnoNo
             Dim RutaArchivoXSLT As String = Nothing
             Dim RutaArchivoXML As String = ""
             Dim RutaArchivoXMLOut As String = ""
-            Dim CadenaOriginal, siSello, ArchivoAuxXml, NoCertificado As String
+            Dim siSello, NoCertificado As String
             Dim Archivo_Xml As String = ""
             Dim Archivo_XML_Out As String = ""
             Dim SelloDigital As String = ""
